@@ -127,7 +127,7 @@ namespace Scanner
 
         private void SaveJpegImage(Image image, string path, string filename)
         {
-            string savePath = path + "\\" + filename;
+            string savePath = Path.Combine(path, filename);
             image.Save(savePath, System.Drawing.Imaging.ImageFormat.Jpeg);
         }
         private void DisplayText(byte[] data)
@@ -179,10 +179,9 @@ namespace Scanner
                     arraylength += data.Length;
                     string ms = DateTime.Now.ToString("HH:mm:ss.fff");
 
-                    // The frame is complete only once more bytes than the header's length have
-                    // arrived. The payload starts at offset 7, so arraylength 7 + N would satisfy
-                    // this for N bytes of payload.
-                    if (arraylength > bitmapLength)
+                    // The frame is complete once the 7 header bytes and the header's length of
+                    // payload have arrived.
+                    if (arraylength >= bitmapLength + 7)
                     {
                         // tmp is the length-prefixed payload: a 4-byte big-endian image length at
                         // offset 1, then JPEG bytes from offset 256. For example bitmapLength
@@ -205,9 +204,10 @@ namespace Scanner
                         byte[] ImageData = new byte[imageLength];
                         Buffer.BlockCopy(tmp, 256, ImageData, 0, imageLength);
 
-                        // Re-arms header parsing for the next frame; arraylength and imagearray
-                        // are not reset here.
+                        // Re-arms header parsing for the next frame.
                         checkLength = false;
+                        arraylength = 0;
+                        imagearray.Clear();
                         Image image2 = BufferToImage(ImageData);
                         if (Ratote180)
                         {
