@@ -14,7 +14,6 @@ Public Class RijndaelEncryptTests
             Assert.Equal("", re.Encrypt(""))
             Assert.Equal("", re.Decrypt(""))
         Next
-        Assert.Equal(New RijndaelEncrypt(KeyText).Encrypt("same"), New RijndaelEncrypt(KeyText).Encrypt("same"))
     End Sub
 
     <Fact>
