@@ -30,6 +30,7 @@ Public Class RNGCrypto
         Dim crng As RNGCryptoServiceProvider = New RNGCryptoServiceProvider()
         Dim bytes(numBytes - 1) As Byte
         crng.GetBytes(bytes)
+        crng.Dispose()
 
         Return BytesToHex(bytes)
     End Function

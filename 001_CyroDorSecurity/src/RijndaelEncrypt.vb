@@ -21,7 +21,7 @@ Public Class RijndaelEncrypt
             Dim all(mKey.Length + mIV.Length - 1) As Byte
             Array.Copy(mKey, 0, all, 0, mKey.Length)
             Array.Copy(mIV, 0, all, mKey.Length, mIV.Length)
-            Return Encoding.Unicode.GetString(all)
+            Return UnicodeTextConverter(all)
         End Get
     End Property
 
@@ -42,7 +42,13 @@ Public Class RijndaelEncrypt
         If String.IsNullOrEmpty(Path.GetDirectoryName(keyOrKeyFileName)) Then
             all = Me.UnicodeTextConverter(keyOrKeyFileName)
         Else
-            all = Me.UnicodeTextConverter(Me.ReadEncryptFile(keyOrKeyFileName))
+            all = File.ReadAllBytes(keyOrKeyFileName)
+            If all.Length >= 2 AndAlso all(0) = &HFF AndAlso all(1) = &HFE Then
+                ' UTF-16 的密钥文件按原字节读取：经文本解码，落单的代理项会被替换。
+                all = all.Skip(2).ToArray()
+            Else
+                all = Me.UnicodeTextConverter(Me.ReadEncryptFile(keyOrKeyFileName))
+            End If
         End If
 
         Array.Copy(all, 0, mKey, 0, mKey.Length)
@@ -129,9 +135,9 @@ Public Class RijndaelEncrypt
         Return decrypted
     End Function
 
-    Private Function NumType0(ByVal Key As String) As Double
-        Dim ntKey As Double
-        Dim num As Double = 0
+    Private Function NumType0(ByVal Key As String) As Decimal
+        Dim ntKey As Decimal
+        Dim num As Decimal = 0
         num = Val(Key)
         ntKey = num * num
         ntKey = ntKey + 59
@@ -139,9 +145,9 @@ Public Class RijndaelEncrypt
         ntKey = ntKey - 101
         Return ntKey
     End Function
-    Private Function NumType1(ByVal Key As String) As Double
-        Dim TempKey As Double
-        Dim ntKey As Double
+    Private Function NumType1(ByVal Key As String) As Decimal
+        Dim TempKey As Decimal
+        Dim ntKey As Decimal
         Dim i, LenKey As Integer
         TempKey = 0
         LenKey = Len(Trim(Key))
@@ -167,14 +173,15 @@ Public Class RijndaelEncrypt
         Return ntKey.ToString
     End Function
     Private Function WordType1(ByVal Key As String) As String
-        Dim MTEMP As Double
+        Dim MTEMP As Decimal
         Dim ILen As Integer
-        Dim J As Double
+        Dim J As Decimal
         Dim TempK As Integer
         Dim ntKey As String
-        ILen = 7
-        ntKey = Space(7)
-        J = Val(Key)
+        ' 一个 Decimal 最多有 14 位 128 进制数字
+        ILen = 14
+        ntKey = Space(14)
+        J = CDec(Key)
         Do
             MTEMP = Int(J / 128)
             TempK = CInt(J - MTEMP * 128)
@@ -249,9 +256,9 @@ Public Class RijndaelEncrypt
     ''' <param name="bytes">内容字节数组</param>
     Public Sub WriteEncryptFile(ByVal fileName As String, ByVal bytes As Byte())
         Dim sw As New System.IO.StreamWriter(fileName, False, System.Text.Encoding.Unicode)
-        Dim text As String = UnicodeTextConverter(bytes)
-        sw.Write(text)
+        ' Flush 写入 BOM；字节原样写入，不经编码器（它会替换落单的代理项）。
         sw.Flush()
+        sw.BaseStream.Write(bytes, 0, bytes.Length)
         sw.Close()
     End Sub
 
@@ -280,7 +287,10 @@ Public Class RijndaelEncrypt
     End Function
 
     Public Function UnicodeTextConverter(ByVal str As String) As Byte()
-        Return Encoding.Unicode.GetBytes(str)
+        ' 按 UTF-16 码元原样复制，落单的代理项不被替换
+        Dim bytes(str.Length * 2 - 1) As Byte
+        Buffer.BlockCopy(str.ToCharArray(), 0, bytes, 0, bytes.Length)
+        Return bytes
     End Function
 
     ''' <summary>
@@ -289,7 +299,9 @@ Public Class RijndaelEncrypt
     ''' <param name="bytes">byte数组</param>
     ''' <returns>string</returns>
     Public Function UnicodeTextConverter(ByVal bytes() As Byte) As String
-        Return Encoding.Unicode.GetString(bytes)
+        Dim chars(bytes.Length \ 2 - 1) As Char
+        Buffer.BlockCopy(bytes, 0, chars, 0, chars.Length * 2)
+        Return New String(chars)
     End Function
 
     ''' <summary>
@@ -380,13 +392,13 @@ Public Class RijndaelEncrypt
                                     ByRef txtPwd As String, ByRef encryptPwd As String)
         txtPwd = ""
         encryptPwd = ""
-        Dim i, iLen, sTypeID As Integer
+        Dim i, iLen, sTypeID As Long
 
         Select Case secLevel
             Case "0"             '纯数字
-                i = CInt("1".PadRight(minLen, "0"c))
-                sTypeID = CInt("9".PadRight(maxLen, "9"c))
-                txtPwd = CStr(CInt(Int((sTypeID - i + 1) * SecureRnd())) + i)
+                i = CLng("1".PadRight(minLen, "0"c))
+                sTypeID = CLng("9".PadRight(maxLen, "9"c))
+                txtPwd = CStr(CLng(Int((sTypeID - i + 1) * SecureRnd())) + i)
             Case "1", "2"        '任意字符或密钥加密
                 i = 33
                 sTypeID = 126

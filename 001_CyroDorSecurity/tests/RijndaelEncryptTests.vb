@@ -30,6 +30,16 @@ Public Class RijndaelEncryptTests
         Assert.Equal("text", New RijndaelEncrypt(textFile).Decrypt(re.Encrypt("text")))
         re.WriteEncryptFile(textFile, re.UnicodeTextConverter("bytes"))
         Assert.Equal("bytes", re.ReadEncryptFile(textFile))
+
+        ' Random keys: about half hold byte pairs that are no valid UTF-16 text.
+        For i = 1 To 20
+            Dim randomKey As New RijndaelEncrypt()
+            randomKey.WriteKeyFile(keyFile)
+            Assert.Equal("text", New RijndaelEncrypt(keyFile).Decrypt(randomKey.Encrypt("text")))
+        Next
+        ' A key text that is no valid UTF-16 either (a lone surrogate) comes back whole.
+        Dim loneSurrogate = KeyText.Remove(23) & ChrW(&HD800)
+        Assert.Equal(loneSurrogate, New RijndaelEncrypt(loneSurrogate).KeyText)
     End Sub
 
     <Fact>
@@ -47,8 +57,10 @@ Public Class RijndaelEncryptTests
         Dim re As New RijndaelEncrypt(KeyText)
         Assert.Equal("3350", re.Num("12", "0"))
         Assert.Equal("12", re.Word("3350", "0"))
+        Assert.Equal("96170250", re.Word(re.Num("96170250", "0"), "0"))
         Assert.Equal("8386", re.Num("AB", "1"))
         Assert.Equal("AB", re.Word("8386", "1"))
+        Assert.Equal("password12", re.Word(re.Num("password12", "1"), "1"))
         Assert.Equal("pass", re.Word(re.Num("pass", "2"), "2"))
     End Sub
 
@@ -69,6 +81,9 @@ Public Class RijndaelEncryptTests
         Dim txtPwd As String = Nothing, encryptPwd As String = Nothing
         re.AutoGeneratePassword("0", 4, 6, txtPwd, encryptPwd)
         Assert.Matches("^[1-9][0-9]{3,5}$", txtPwd)
+        Assert.Equal(txtPwd, re.Word(encryptPwd, "0"))
+        re.AutoGeneratePassword("0", 10, 12, txtPwd, encryptPwd)
+        Assert.Matches("^[1-9][0-9]{9,11}$", txtPwd)
         Assert.Equal(txtPwd, re.Word(encryptPwd, "0"))
         re.AutoGeneratePassword("2", 8, 12, txtPwd, encryptPwd)
         Assert.InRange(txtPwd.Length, 8, 12)

@@ -42,11 +42,11 @@ Public Class NetShrinkIMG
             If srcImage.Width >= srcImage.Height Then
                 imgWidth = fixWidth
                 ' "/" divides in floating point, and CInt then rounds to the nearest integer. For
-                ' example, 800 / 1066 * 800 = 600.375 gives 600.
-                imgHeight = CvrStr2Int((imgWidth / srcImage.Width) * srcImage.Height)
+                ' example, 800 / 1066 * 800 = 600.375 gives 600; a side is at least 1 pixel.
+                imgHeight = Math.Max(1, CvrStr2Int((imgWidth / srcImage.Width) * srcImage.Height))
             Else
                 imgHeight = fixWidth
-                imgWidth = CvrStr2Int((imgHeight / srcImage.Height) * srcImage.Width)
+                imgWidth = Math.Max(1, CvrStr2Int((imgHeight / srcImage.Height) * srcImage.Width))
             End If
         Else
             imgWidth = srcImage.Width

@@ -40,14 +40,14 @@ Public Class NetWord
 	End Sub
 	Public Sub SaveToPDF(Optional ByVal fileName As String = Nothing, Optional ByVal autoClose As Boolean = True, Optional ByVal encryptPwd As String = Nothing, Optional ByVal autoCreateDir As Boolean = True) Implements iWord.SaveToPDF
 
-		' Without a name, the PDF is written to the path given to Open.
-		If fileName Is Nothing Then fileName = mFileName
+		' Without a name, the PDF is written beside the Word file, under its name with .pdf.
+		If fileName Is Nothing Then fileName = IO.Path.ChangeExtension(mFileName, ".pdf")
 
 		If autoCreateDir = True Then
-			Dim dirName = IO.Path.GetDirectoryName(fileName)
+			Dim dirName = IO.Path.GetDirectoryName(IO.Path.GetFullPath(fileName))
 			If IO.Directory.Exists(dirName) = False Then IO.Directory.CreateDirectory(dirName)
 		Else
-			If IO.Directory.Exists(IO.Path.GetDirectoryName(fileName)) = False Then Throw New IO.DirectoryNotFoundException()
+			If IO.Directory.Exists(IO.Path.GetDirectoryName(IO.Path.GetFullPath(fileName))) = False Then Throw New IO.DirectoryNotFoundException()
 		End If
 
 		Try

@@ -31,6 +31,13 @@ Public Class NetWordTests
         Dim text = PdfText(pdf)
         Assert.Contains("Hello from SyveDor", text)
         Assert.Contains("Second paragraph", text)
+
+        ' Without a PDF name: the Word file's name with .pdf, here in the current folder.
+        File.Copy("data/plain.docx", "nameless.docx", True)
+        word.Open("nameless.docx")
+        word.SaveToPDF()
+        Assert.Equal(File.ReadAllBytes("data/plain.docx"), File.ReadAllBytes("nameless.docx"))
+        Assert.Contains("Hello from SyveDor", PdfText("nameless.pdf"))
     End Sub
 
     <Fact>

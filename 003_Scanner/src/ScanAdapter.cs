@@ -52,9 +52,11 @@ namespace Scanner
 
         public int Close()
         {
-            // t is only assigned by Open, so Close called before a successful Open dereferences
-            // null.
-            t.Abort();
+            // t is only assigned by Open; before a successful Open there is no thread to abort.
+            if (t != null)
+            {
+                t.Abort();
+            }
             if (serialPort1.IsOpen)
             {
                 serialPort1.Close();
@@ -83,12 +85,9 @@ namespace Scanner
 
         public Image byteArrayToImage(byte[] byteArrayIn)
         {
-            // Image.FromStream needs its stream kept open for the image's lifetime, but this one
-            // is disposed on return.
-            using (var ms = new MemoryStream(byteArrayIn))
-            {
-                return Image.FromStream(ms);
-            }
+            // Image.FromStream needs its stream kept open for the image's lifetime, so the stream
+            // is left to the image.
+            return Image.FromStream(new MemoryStream(byteArrayIn));
         }
 
         /// <summary>
@@ -109,6 +108,7 @@ namespace Scanner
                 oStream.Position = 0;
                 newImage = Image.FromStream(oStream);
                 oImage = new Bitmap(newImage);
+                newImage.Dispose();
             }
             catch
             {
@@ -214,6 +214,7 @@ namespace Scanner
                             image2.RotateFlip(RotateFlipType.Rotate180FlipNone);
                         }
                         SaveJpegImage(image2, path, filename);
+                        image2.Dispose();
                         finishCapture = 1;
 
                         // After a finished capture the device is sent 0x17 then 0x18, as in
