@@ -150,15 +150,14 @@ namespace Scanner
                     // hosts so BitConverter reads it correctly.
                     if (!checkLength)
                     {
-                        byte[] SDK65 = new byte[4];
-                        byte[] SDK4 = SDK65;
-                        Buffer.BlockCopy(data, 3, SDK4, 0, SDK4.Length);
+                        byte[] lengthBytes = new byte[4];
+                        Buffer.BlockCopy(data, 3, lengthBytes, 0, lengthBytes.Length);
 
                         if (BitConverter.IsLittleEndian)
                         {
-                            Array.Reverse(SDK4);
+                            Array.Reverse(lengthBytes);
                         }
-                        int headerLength = BitConverter.ToInt32(SDK4, 0);
+                        int headerLength = BitConverter.ToInt32(lengthBytes, 0);
                         // The upper bound keeps the later copy from combin offset 7 inside the
                         // 365000-byte buffer.
                         if (headerLength < 0 || headerLength > combin.Length - 7)
@@ -177,7 +176,6 @@ namespace Scanner
                     }
                     Buffer.BlockCopy(data, 0, combin, arraylength, data.Length);
                     arraylength += data.Length;
-                    string ms = DateTime.Now.ToString("HH:mm:ss.fff");
 
                     // The frame is complete once the 7 header bytes and the header's length of
                     // payload have arrived.
@@ -189,14 +187,13 @@ namespace Scanner
                         byte[] tmp = new byte[bitmapLength];
                         Buffer.BlockCopy(combin, 7, tmp, 0, bitmapLength);
 
-                        byte[] SDK65 = new byte[4];
-                        byte[] SDK4 = SDK65;
-                        Buffer.BlockCopy(tmp, 1, SDK4, 0, SDK4.Length);
+                        byte[] lengthBytes = new byte[4];
+                        Buffer.BlockCopy(tmp, 1, lengthBytes, 0, lengthBytes.Length);
                         if (BitConverter.IsLittleEndian)
                         {
-                            Array.Reverse(SDK4);
+                            Array.Reverse(lengthBytes);
                         }
-                        int imageLength = BitConverter.ToInt32(SDK4, 0);
+                        int imageLength = BitConverter.ToInt32(lengthBytes, 0);
                         if (imageLength < 0 || imageLength > tmp.Length - 256)
                         {
                             throw new InvalidDataException("Image length out of range: " + imageLength);
@@ -240,22 +237,22 @@ namespace Scanner
             // The first command is sent, then scanResult is cleared, then the second command; the
             // result is whatever the receive thread wrote within the following 100 ms, otherwise
             // an empty string.
-            string trigger_JSCBIPV = "\x001B[DJ2\r"; //27 91 68 74 50 13
-            byte[] trigger_JSCBIPV_byte = Encoding.ASCII.GetBytes(trigger_JSCBIPV);
-            serialPort1.Write(trigger_JSCBIPV_byte, 0, trigger_JSCBIPV_byte.Length);
+            string firstCommand = "\x001B[DJ2\r"; //27 91 68 74 50 13
+            byte[] firstCommandBytes = Encoding.ASCII.GetBytes(firstCommand);
+            serialPort1.Write(firstCommandBytes, 0, firstCommandBytes.Length);
             Thread.Sleep(100);
             scanResult = "";
-            string trigger_MSMRDFU = "\x001B+I[DL5\r"; //27 43 73 91 68 76 53 13
-            byte[] trigger_MSMRDFU_byte = Encoding.ASCII.GetBytes(trigger_MSMRDFU);
-            serialPort1.Write(trigger_MSMRDFU_byte, 0, trigger_MSMRDFU_byte.Length);
+            string scanCommand = "\x001B+I[DL5\r"; //27 43 73 91 68 76 53 13
+            byte[] scanCommandBytes = Encoding.ASCII.GetBytes(scanCommand);
+            serialPort1.Write(scanCommandBytes, 0, scanCommandBytes.Length);
             Thread.Sleep(100);
             return scanResult;
         }
         public void distrigger()
         {
-            string trigger_MSMRDFU = "+F\r\n";
-            byte[] trigger_MSMRDFU_byte = Encoding.ASCII.GetBytes(trigger_MSMRDFU);
-            serialPort1.Write(trigger_MSMRDFU_byte, 0, trigger_MSMRDFU_byte.Length);
+            string command = "+F\r\n";
+            byte[] commandBytes = Encoding.ASCII.GetBytes(command);
+            serialPort1.Write(commandBytes, 0, commandBytes.Length);
         }
 
         public string getversion()
@@ -264,9 +261,9 @@ namespace Scanner
             // image data.
             scanResult = "";
             readfail = 0;
-            string trigger_MSMRDFU = "\x001BZ1\r";
-            byte[] trigger_MSMRDFU_byte = Encoding.ASCII.GetBytes(trigger_MSMRDFU);
-            serialPort1.Write(trigger_MSMRDFU_byte, 0, trigger_MSMRDFU_byte.Length);
+            string command = "\x001BZ1\r";
+            byte[] commandBytes = Encoding.ASCII.GetBytes(command);
+            serialPort1.Write(commandBytes, 0, commandBytes.Length);
             Thread.Sleep(500);
             return scanResult;
         }
@@ -281,9 +278,9 @@ namespace Scanner
 
         public void SetJpegImage()
         {
-            string trigger_MSMRDFU = "\x001B[DE7Q6Q0Q0Q0Q0Q1[DE7Q5Q0Q0Q0Q0Q1\r";
-            byte[] trigger_MSMRDFU_byte = Encoding.ASCII.GetBytes(trigger_MSMRDFU);
-            serialPort1.Write(trigger_MSMRDFU_byte, 0, trigger_MSMRDFU_byte.Length);
+            string command = "\x001B[DE7Q6Q0Q0Q0Q0Q1[DE7Q5Q0Q0Q0Q0Q1\r";
+            byte[] commandBytes = Encoding.ASCII.GetBytes(command);
+            serialPort1.Write(commandBytes, 0, commandBytes.Length);
 
         }
         public void captureImage(string jpegpath, string jpegfileName , bool bRotate)
@@ -325,11 +322,10 @@ namespace Scanner
                 int posScan = 0, posReal = 0;
                 byte[] pixelValues = new byte[scanBytes];
 
-                // x counts rows and y columns. imageData must hold at least width*height bytes,
-                // packed without padding.
-                for (int x = 0; x < height; x++)
+                // imageData must hold at least width*height bytes, packed without padding.
+                for (int row = 0; row < height; row++)
                 {
-                    for (int y = 0; y < width; y++)
+                    for (int column = 0; column < width; column++)
                     {
                         pixelValues[posScan++] = imageData[posReal++];
                     }
