@@ -79,7 +79,7 @@ Public Class RijndaelEncrypt
         Return Me.UnicodeTextConverter(encrypted)
     End Function
 
-    Private Function EncryptTransform2(ByVal str As String) As String
+    Private Function EncryptTransformBase64(ByVal str As String) As String
         If str = "" Then
             Return ""
         End If
@@ -110,7 +110,7 @@ Public Class RijndaelEncrypt
         Return Me.DecryptTransform(toDecrypt)
     End Function
 
-    Private Function DecryptTransform2(ByVal str As String) As String
+    Private Function DecryptTransformBase64(ByVal str As String) As String
         If str = "" Then
             Return ""
         End If
@@ -147,20 +147,16 @@ Public Class RijndaelEncrypt
     End Function
     Private Function NumType1(ByVal Key As String) As Decimal
         Dim TempKey As Decimal
-        Dim ntKey As Decimal
         Dim i, LenKey As Integer
         TempKey = 0
         LenKey = Len(Trim(Key))
         For i = 1 To LenKey
             TempKey = TempKey * 128 + Asc(Mid(Trim(Key), i, 1))
         Next
-        ntKey = TempKey
-        Return ntKey
+        Return TempKey
     End Function
     Private Function NumType2(ByVal Key As String) As String
-        Dim ntKey As String
-        ntKey = Encrypt(Key)
-        Return ntKey
+        Return Encrypt(Key)
     End Function
     Private Function WordType0(ByVal Key As String) As String
         Dim ntKey As Double
@@ -173,33 +169,31 @@ Public Class RijndaelEncrypt
         Return ntKey.ToString
     End Function
     Private Function WordType1(ByVal Key As String) As String
-        Dim MTEMP As Decimal
-        Dim ILen As Integer
-        Dim J As Decimal
-        Dim TempK As Integer
+        Dim quotient As Decimal
+        Dim position As Integer
+        Dim remaining As Decimal
+        Dim digit As Integer
         Dim ntKey As String
         ' 一个 Decimal 最多有 14 位 128 进制数字
-        ILen = 14
+        position = 14
         ntKey = Space(14)
-        J = CDec(Key)
+        remaining = CDec(Key)
         Do
-            MTEMP = Int(J / 128)
-            TempK = CInt(J - MTEMP * 128)
-            If TempK > 0 Then
-                Mid(ntKey, ILen, 1) = Trim(Chr(TempK))
-            ElseIf TempK = 0 Then
-                Mid(ntKey, ILen, 1) = Trim(Chr(128))
-                MTEMP = (J - 128) / 128
+            quotient = Int(remaining / 128)
+            digit = CInt(remaining - quotient * 128)
+            If digit > 0 Then
+                Mid(ntKey, position, 1) = Trim(Chr(digit))
+            ElseIf digit = 0 Then
+                Mid(ntKey, position, 1) = Trim(Chr(128))
+                quotient = (remaining - 128) / 128
             End If
-            J = MTEMP
-            ILen = ILen - 1
-        Loop Until J = 0
+            remaining = quotient
+            position = position - 1
+        Loop Until remaining = 0
         Return ntKey.Trim
     End Function
     Private Function WordType2(ByVal Key As String) As String
-        Dim ntKey As String
-        ntKey = Decrypt(Key)
-        Return ntKey
+        Return Decrypt(Key)
     End Function
 
     ''' <summary>
@@ -208,7 +202,7 @@ Public Class RijndaelEncrypt
     ''' <param name="str"></param>
     ''' <returns></returns>
     Public Function Encrypt(ByVal str As String) As String
-        Return Me.EncryptTransform2(str)
+        Return Me.EncryptTransformBase64(str)
     End Function
 
     ''' <summary>
@@ -217,7 +211,7 @@ Public Class RijndaelEncrypt
     ''' <param name="str"></param>
     ''' <returns></returns>
     Public Function Decrypt(ByVal str As String) As String
-        Return Me.DecryptTransform2(str)
+        Return Me.DecryptTransformBase64(str)
     End Function
 
     ''' <summary>
@@ -392,19 +386,19 @@ Public Class RijndaelEncrypt
                                     ByRef txtPwd As String, ByRef encryptPwd As String)
         txtPwd = ""
         encryptPwd = ""
-        Dim i, iLen, sTypeID As Long
+        Dim lowest, iLen, highest As Long
 
         Select Case secLevel
             Case "0"             '纯数字
-                i = CLng("1".PadRight(minLen, "0"c))
-                sTypeID = CLng("9".PadRight(maxLen, "9"c))
-                txtPwd = CStr(CLng(Int((sTypeID - i + 1) * SecureRnd())) + i)
+                lowest = CLng("1".PadRight(minLen, "0"c))
+                highest = CLng("9".PadRight(maxLen, "9"c))
+                txtPwd = CStr(CLng(Int((highest - lowest + 1) * SecureRnd())) + lowest)
             Case "1", "2"        '任意字符或密钥加密
-                i = 33
-                sTypeID = 126
+                lowest = 33
+                highest = 126
                 iLen = CInt(Int((maxLen - minLen + 1) * SecureRnd())) + minLen
                 For j As Integer = 1 To iLen
-                    txtPwd &= Chr(CInt(Int((sTypeID - i + 1) * SecureRnd())) + i)
+                    txtPwd &= Chr(CInt(Int((highest - lowest + 1) * SecureRnd())) + lowest)
                 Next
                 txtPwd = Replace(txtPwd, "<", "&")
         End Select
