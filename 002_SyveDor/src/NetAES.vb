@@ -47,7 +47,7 @@ Public Class NetAES
         For i As Integer = BytesLen To destBytes.Length - 1
             ' Every padding byte holds the padding count. That is how the count is read back when
             ' the padding is removed.
-            destBytes(i) = Byte.Parse(PaddingNum.ToString)
+            destBytes(i) = CByte(PaddingNum)
         Next
 
         Return destBytes

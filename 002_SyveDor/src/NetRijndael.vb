@@ -26,8 +26,7 @@ Public Class NetRijndael
         ' A new encryptor is built on every call, with the key or key file name passed through
         ' unchanged.
         Dim re As New RijndaelEncrypt(keyOrKeyFileName)
-        Dim strResult As String = re.Encrypt(str)
-        Return strResult
+        Return re.Encrypt(str)
     End Function
 
 End Class

@@ -14,8 +14,8 @@ End Interface
 Public Class NetShrinkIMG
     Implements iShrinkIMG
 
-    Private Function CvrStr2Int(ByVal obj As Object, _
-                                Optional ByVal returnValueWhenError As Integer = 0) As Integer
+    Private Function ToInteger(ByVal obj As Object, _
+                               Optional ByVal returnValueWhenError As Integer = 0) As Integer
         Dim result As Integer = 0
         Try
             result = CInt(obj)
@@ -29,7 +29,7 @@ Public Class NetShrinkIMG
                                  ByVal newImgFile As String, _
                                  Optional ByVal fixWidth As Integer = Nothing) As Byte()
         ' 初始化返回值
-        Dim imgConList As Byte() = Nothing
+        Dim imgBytes As Byte() = Nothing
         ' The result is encoded in the source image's own format.
         Dim imgFormat As ImageFormat = srcImage.RawFormat
         Dim imgWidth As Integer = 0
@@ -43,10 +43,10 @@ Public Class NetShrinkIMG
                 imgWidth = fixWidth
                 ' "/" divides in floating point, and CInt then rounds to the nearest integer. For
                 ' example, 800 / 1066 * 800 = 600.375 gives 600; a side is at least 1 pixel.
-                imgHeight = Math.Max(1, CvrStr2Int((imgWidth / srcImage.Width) * srcImage.Height))
+                imgHeight = Math.Max(1, ToInteger((imgWidth / srcImage.Width) * srcImage.Height))
             Else
                 imgHeight = fixWidth
-                imgWidth = Math.Max(1, CvrStr2Int((imgHeight / srcImage.Height) * srcImage.Width))
+                imgWidth = Math.Max(1, ToInteger((imgHeight / srcImage.Height) * srcImage.Width))
             End If
         Else
             imgWidth = srcImage.Width
@@ -74,13 +74,13 @@ Public Class NetShrinkIMG
             Dim imgMemoryStream As New MemoryStream
             newImage.Save(imgMemoryStream, imgFormat)
 
-            imgConList = imgMemoryStream.ToArray
+            imgBytes = imgMemoryStream.ToArray
 
             ' 儲存檔案
             If Not String.IsNullOrEmpty(newImgFile) Then
                 ' The file is written only when a path is given. The bytes are returned either
                 ' way.
-                WriteAllBytes(newImgFile, imgConList)
+                WriteAllBytes(newImgFile, imgBytes)
             End If
         Catch ex As Exception
             Throw ex
@@ -91,7 +91,7 @@ Public Class NetShrinkIMG
             ' Image.FromFile.
             srcImage.Dispose()
         End Try
-        Return imgConList
+        Return imgBytes
     End Function
 
     Public Function ShrinkImage(ByVal srcImgFile As String, _
